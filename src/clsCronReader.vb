@@ -76,7 +76,7 @@ Public Class clsCronReader
         Dim strSeparateLine2() As String = Nothing
         Dim strCommand As String = ""
         Dim strTable As String = ""
-        Dim conSQLite As conSQLite
+        Dim conSQLite As conSQLite = Nothing
         Dim sqlCommand As String = ""
 
         intSubIndex1 = 0
@@ -328,8 +328,11 @@ Public Class clsCronReader
 
         Catch ex As Exception
             ' This replaces, rather than appends to, any messages gathered so far. It names the
-            ' line being processed when the exception occurred.
+            ' line being processed when the exception occurred. The call then fails, and the
+            ' expansion's open transaction is rolled back.
             m_strErrorLog = strOneLine & " にてデータの展開に失敗しました。" & vbCrLf & "処理を中断します。"
+            blnOK = False
+            conSQLite?.gfnc_blnEndTransaction(False)
 
         Finally
             ' Error.log in the current directory is overwritten on each run that has messages, and
