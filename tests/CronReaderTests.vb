@@ -127,7 +127,7 @@ Public Class CronReaderTests
     <InlineData("0 0 0 * 1", "Monday")>
     <InlineData("0 0 0 * 0,6", "Sunday Saturday")>
     <InlineData("0 0 * * 1", "Sunday Monday Tuesday Wednesday Thursday Friday Saturday")>
-    <InlineData("0 0 * * *", "Sunday Monday Tuesday Wednesday Thursday Friday Saturday")>
+    <InlineData("0 0 0 * *", "none")>
     Public Sub ExpandsDayAndWeekdayFields(ByVal strFields As String, ByVal strWeekdays As String)
         Dim dtbData As DataTable = New clsCronReader().gfnc_objDataTable({strFields & " c"}, Day(14))
 
