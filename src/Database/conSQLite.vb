@@ -61,7 +61,7 @@ Namespace Database
                     blnOK = True
                 End If
             Catch ex As Exception
-                blnOK = False
+
             Finally
                 If m_objConnection IsNot Nothing Then m_objConnection.Dispose()
                 m_objTransaction = Nothing
