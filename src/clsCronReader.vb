@@ -483,10 +483,11 @@ Public Class clsCronReader
 
             conSQLite = New conSQLite(m_strDataBaseFileName, mcst_strPassword, False)
             If conSQLite.gfnc_blnBeginTransaction() = True Then
-                ' The calendar grows from the day after its current last date through one year
-                ' past the requested max date. The day is advanced before each insert, so the
-                ' existing last date is not inserted again and the end date is included.
-                Dim datStartDate As Date = DateValue(m_strCalendarMaxDate)
+                ' The calendar grows from the day after its current last date, or from today when
+                ' it is empty, through one year past the requested max date. The day is advanced
+                ' before each insert, so the existing last date is not inserted again and the end
+                ' date is included.
+                Dim datStartDate As Date = If(m_strCalendarMaxDate = "", DateAdd(DateInterval.Day, -1, Today), DateValue(m_strCalendarMaxDate))
                 Dim datEndDate As Date = DateAdd(DateInterval.Year, 1, DateValue(m_strMaxDate))
                 Dim sqlCommand As String = ""
 

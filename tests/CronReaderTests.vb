@@ -96,6 +96,9 @@ Public Class CronReaderTests
         Dim strCalendar As Func(Of String) = Function() Rows(conDatabase.gfnc_getDataTable("SELECT MIN(DATE), MAX(DATE), COUNT(*) FROM W_DATE"))(0)
         Dim strGrown As Func(Of Date, String) = Function(datMax) $"{Day(0)}|{datMax.AddYears(1):yyyy/MM/dd}|{(datMax.AddYears(1) - Date.Today).Days + 1}"
 
+        conDatabase.gfnc_blnBeginTransaction()
+        conDatabase.gfnc_blnExecute("DELETE FROM W_DATE")
+        conDatabase.gfnc_blnEndTransaction(True)
         Call New clsCronReader().gfnc_objDataTable({"0 0 * * * a"}, Day(10))
         Assert.Equal(strGrown(Date.Today.AddDays(10)), strCalendar())
 
