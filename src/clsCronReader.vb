@@ -198,6 +198,10 @@ Public Class clsCronReader
                                     intFrom = CInt(Mid(strSeparateLine(intSubIndex0), 1, InStr(strSeparateLine(intSubIndex0), "-") - 1))
                                     intTo = CInt(Mid(strSeparateLine(intSubIndex0), InStr(strSeparateLine(intSubIndex0), "-") + 1, InStr(strSeparateLine(intSubIndex0), "/") - InStr(strSeparateLine(intSubIndex0), "-") - 1))
                                     intStep = CInt(Mid(strSeparateLine(intSubIndex0), InStr(strSeparateLine(intSubIndex0), "/") + 1))
+                                    If intStep = 0 Then
+                                        blnOK = False
+                                        Exit For
+                                    End If
                                     For intCount = intFrom To intTo Step intStep
                                         sqlCommand = mfnc_sqlInsWork(strTable, intCount)
                                         If conSQLite.gfnc_blnExecute(sqlCommand) = False Then
@@ -255,7 +259,7 @@ Public Class clsCronReader
                                     End If
                                     If (IsNumeric(strSeparateLine2(0)) = True Or
                                         strSeparateLine2(0) = "*") And
-                                        IsNumeric(strSeparateLine2(1)) = True Then
+                                        IsNumeric(strSeparateLine2(1)) = True AndAlso CInt(strSeparateLine2(1)) <> 0 Then
 
                                         If intStart <= intFrom And intFrom <= intEnd Then
                                             For intCount = intFrom To intEnd Step CInt(strSeparateLine2(1))

@@ -143,6 +143,8 @@ Public Class CronReaderTests
     <InlineData("a-5 9 * * * c")>
     <InlineData("70/5 9 * * * c")>
     <InlineData("1/2/3 9 * * * c")>
+    <InlineData("*/0 9 * * * c")>
+    <InlineData("0-30/0 9 * * * c")>
     Public Sub RefusesBadFieldForms(ByVal strLine As String)
         Dim objReader As New clsCronReader()
 
