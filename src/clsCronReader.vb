@@ -170,6 +170,12 @@ Public Class clsCronReader
                             strSeparateLine = strSeparateLine0(intSubIndex).Split(CChar(","))
                             For intSubIndex0 = 0 To strSeparateLine.Length - 1
                                 If IsNumeric(strSeparateLine(intSubIndex0)) = True Then
+                                    ' A minute or hour outside its bounds is refused. A day, month or
+                                    ' weekday outside them, such as day 0, matches no date.
+                                    If intSubIndex < 2 And (CInt(strSeparateLine(intSubIndex0)) < intStart Or intEnd < CInt(strSeparateLine(intSubIndex0))) Then
+                                        blnOK = False
+                                        Exit For
+                                    End If
                                     sqlCommand = mfnc_sqlInsWork(strTable, CInt(strSeparateLine(intSubIndex0)))
                                     If conSQLite.gfnc_blnExecute(sqlCommand) = False Then
                                         blnOK = False
