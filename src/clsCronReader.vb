@@ -60,7 +60,6 @@ Public Class clsCronReader
         Dim blnOK As Boolean = False
         Dim intIndex As Integer
         Dim intSubIndex As Integer
-        Dim intSubIndex1 As Integer
         Dim intSubIndex0 As Integer
         Dim intCount As Integer
         Dim intStart As Integer
@@ -79,7 +78,6 @@ Public Class clsCronReader
         Dim conSQLite As conSQLite = Nothing
         Dim sqlCommand As String = ""
 
-        intSubIndex1 = 0
         intSubIndex0 = Nothing
         intCount = 0
         intEnd = Nothing
