@@ -131,7 +131,7 @@ Public Class clsCronReader
                         strOneLine = strOneLine.Replace(Space(2), Space(1))
                     End While
 
-                    strSeparateLine0 = strOneLine.Split(CChar(Space(1)))
+                    strSeparateLine0 = strOneLine.Split(" "c)
                     strCommand = ""
                     For intSubIndex = 0 To strSeparateLine0.Length - 1
                         If blnOK = False Then Exit For
@@ -165,7 +165,7 @@ Public Class clsCronReader
                         End Select
 
                         If strTable.Length > 0 Then
-                            strSeparateLine = strSeparateLine0(intSubIndex).Split(CChar(","))
+                            strSeparateLine = strSeparateLine0(intSubIndex).Split(","c)
                             For intSubIndex0 = 0 To strSeparateLine.Length - 1
                                 If IsNumeric(strSeparateLine(intSubIndex0)) = True Then
                                     ' A minute or hour outside its bounds is refused. A day, month or
@@ -218,7 +218,7 @@ Public Class clsCronReader
                                     ' The a-b form is clamped to the field bounds, so hour "20-30"
                                     ' gives 20 to 23. A "*" before the dash takes the whole range,
                                     ' and more than one dash rejects the line.
-                                    strSeparateLine1 = strSeparateLine(intSubIndex0).Split(CChar("-"))
+                                    strSeparateLine1 = strSeparateLine(intSubIndex0).Split("-"c)
                                     If strSeparateLine1.Length <> 2 Then
                                         blnOK = False
                                         Exit For
@@ -251,7 +251,7 @@ Public Class clsCronReader
                                     Next
 
                                 ElseIf InStr(strSeparateLine(intSubIndex0), "/") > 0 Then
-                                    strSeparateLine2 = strSeparateLine(intSubIndex0).Split(CChar("/"))
+                                    strSeparateLine2 = strSeparateLine(intSubIndex0).Split("/"c)
                                     If strSeparateLine2.Length <> 2 Then
                                         blnOK = False
                                         Exit For
